@@ -204,6 +204,7 @@ Public Class Mainserver
         LoadRegisty()
 
         Call UpdateDatabase()
+        Call LoadConfigServer()
 
         txtIP.Text = xIp
         txtPort.Text = xPort
@@ -360,6 +361,21 @@ Public Class Mainserver
             End Try
         End If
     End Function
+
+    ''' <summary>
+    ''' Shows the stored settings (ZFM_ConfigServer ID=1) on the settings tab that Button13 saves.
+    ''' </summary>
+    Public Sub LoadConfigServer()
+        Dim dataSet1 As New DataSet
+        Dim myData As New Mydata(adoConn, "", "")
+        myData.GetDataset(dataSet1, "SELECT Ck_TigerDB,Path_server,Path_Web FROM ZFM_ConfigServer Where ID=1", "ZFM_ConfigServer", False)
+        With dataSet1.Tables("ZFM_ConfigServer").Rows(0)
+            Ck_TigerDB = (!Ck_TigerDB & "") = "True"
+            ckDB.Checked = Ck_TigerDB
+            txt_Path_server.Text = !Path_server & ""
+            txt_Path_Web.Text = !Path_Web & ""
+        End With
+    End Sub
 
     Private Sub Button3_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Button3.Click
         Dim frm As New frmConfig

@@ -1,0 +1,4 @@
+Public Class C_APIEventLog
+    Public Sub LoadMemLine()
+    End Sub
+End Class
