@@ -22,7 +22,7 @@ Public Class C_getUserMachineToDB
                 Main.WriteText_To_Listbox(MachID & "--> Get User Fail")
                 Exit Do
             End If
-            Dim search = JObject.Parse(answer)("UserInfoSearch")
+            Dim search = ParseJson(answer)("UserInfoSearch")
             For Each u In If(search("UserInfo"), New JArray())
                 pos += 1
                 Dim code = u.Value(Of String)("employeeNo")

@@ -93,6 +93,13 @@ Public Module Common
     End Function
 
     ''' <summary>
+    ''' A terminal's JSON, its time texts kept as they are written.
+    ''' </summary>
+    Public Function ParseJson(ByVal text As String) As JObject
+        Return JObject.Load(New Newtonsoft.Json.JsonTextReader(New IO.StringReader(text)) With {.DateParseHandling = Newtonsoft.Json.DateParseHandling.None})
+    End Function
+
+    ''' <summary>
     ''' The wall-clock time of a terminal's ISAPI time text, as in 2026-12-14T08:00:00+07:00.
     ''' </summary>
     Public Function EventTime(ByVal text As String) As DateTime
@@ -109,7 +116,7 @@ Public Module Common
         Do
             Dim answer = C_ServiceHK.PTXML(lUserID, "/ISAPI/AccessControl/AcsEvent?format=json", "{""AcsEventCond"":{""searchID"":""1"",""searchResultPosition"":" & pos & ",""maxResults"":30,""major"":5,""minor"":0,""startTime"":""" & T1.ToString("yyyy-MM-ddTHH:mm:ss", CultureInfo.InvariantCulture) & """,""endTime"":""" & T2.ToString("yyyy-MM-ddTHH:mm:ss", CultureInfo.InvariantCulture) & """}}")
             If answer = "" Then Return -1
-            Dim acs = JObject.Parse(answer)("AcsEvent")
+            Dim acs = ParseJson(answer)("AcsEvent")
             For Each ev In If(acs("InfoList"), New JArray())
                 SaveTimeRecord(ev.Value(Of String)("employeeNoString"), EventTime(ev.Value(Of String)("time")), MachID, ev.Value(Of String)("currTemperature"))
                 pos += 1

@@ -92,7 +92,7 @@ Public Class TerminalDevice
         SyncLock Me
             Log.Add(url & " " & body)
             Console.WriteLine(DeviceID & " <- " & url & " " & body)
-            Dim req = If(body.Trim().StartsWith("{"), JObject.Parse(body), New JObject())
+            Dim req = If(body.Trim().StartsWith("{"), JObject.Load(New Newtonsoft.Json.JsonTextReader(New StringReader(body)) With {.DateParseHandling = Newtonsoft.Json.DateParseHandling.None}), New JObject())
             Dim path = url.Split("?"c)(0).ToLower()
             Select Case True
                 Case path.EndsWith("/system/reboot"), path.EndsWith("/system/time") AndAlso body <> ""

@@ -66,6 +66,25 @@ Public Class Program
     End Function
 
     ''' <summary>
+    ''' A terminal stand-in registered over EHome; its HTTP side listens when httpPort is given.
+    ''' </summary>
+    Public Shared Function Terminal(ByVal DeviceID As String, ByVal serial As String, Optional ByVal httpPort As Integer = 0) As Stubs.TerminalDevice
+        Dim f = Form
+        Dim t As New Stubs.TerminalDevice(DeviceID, serial)
+        t.Connect("127.0.0.1", xPortEhome)
+        Until(Function() C_MachineEHome.Mem2.ContainsKey(DeviceID), "registration of " & DeviceID)
+        If httpPort > 0 Then t.ListenHttp(httpPort)
+        Return t
+    End Function
+
+    ''' <summary>
+    ''' Calls one of the window's private handlers (timer ticks), as its timer does.
+    ''' </summary>
+    Public Shared Sub Tick(ByVal handler As String)
+        GetType(Mainserver).GetMethod(handler, Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(Form, {Nothing, EventArgs.Empty})
+    End Sub
+
+    ''' <summary>
     ''' Runs SQL on the program's database (through the SQL Server stand-in); returns the first value.
     ''' </summary>
     Public Shared Function Sql(ByVal text As String, ParamArray values() As Object) As Object
