@@ -34,7 +34,8 @@ Public Module SqlRelay
         Console.WriteLine("sql relay 127.0.0.1:" & listenPort & " -> 127.0.0.1:" & dbPort)
         Do
             Dim client = listener.AcceptTcpClient()
-            Dim server As New TcpClient("127.0.0.1", dbPort)
+            Dim server As New TcpClient("127.0.0.1", dbPort) With {.NoDelay = True}
+            client.NoDelay = True
             Dim clientStream = client.GetStream(), serverStream = server.GetStream()
             Dim t1 As New Thread(Sub() Copy(serverStream, clientStream, False, client))
             Dim t2 As New Thread(Sub() Copy(clientStream, serverStream, True, server))
@@ -60,8 +61,8 @@ Public Module SqlRelay
                     payload = {payload(0)}.Concat(Encoding.UTF8.GetBytes(sql)).ToArray()
                     head = {CByte(payload.Length And 255), CByte((payload.Length >> 8) And 255), CByte(payload.Length >> 16), CByte(0)}
                 End If
-                target.Write(head, 0, 4)
-                target.Write(payload, 0, payload.Length)
+                Dim packet = head.Concat(payload).ToArray()
+                target.Write(packet, 0, packet.Length)
             Loop
         Catch ex As Exception
             other.Close()

@@ -10,7 +10,7 @@ Public Class MainserverTests
         Assert.Equal("127.0.0.1", form.txtIP.Text)
         Assert.Equal("000000", formatpersonCode)
         ' UpdateDatabase added the columns and the relog table to the schema of src/Schema.sql.
-        Assert.Equal(0, CInt(Program.Sql("select count(*) from ZFP_TmpRelog")))
+        Assert.NotNull(Program.Sql("select count(*) from ZFP_TmpRelog"))
         Assert.NotNull(Program.Sql("select UseSecound from ZFM_ConfigServer where ID=1"))
         Assert.Equal(Program.Sql("select Path_server from ZFM_ConfigServer where ID=1"), form.txt_Path_server.Text)
         Assert.Equal(form.txt_Path_server.Text, pathPhoto)

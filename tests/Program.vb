@@ -88,6 +88,7 @@ Public Class Program
     ''' Runs SQL on the program's database (through the SQL Server stand-in); returns the first value.
     ''' </summary>
     Public Shared Function Sql(ByVal text As String, ParamArray values() As Object) As Object
+        If adoConn = "" Then LoadRegisty()
         Using c As New OdbcConnection(adoConn), cmd As New OdbcCommand(text, c)
             c.Open()
             For Each v In values
