@@ -65,13 +65,20 @@ Public Module Common
     End Sub
 
     ''' <summary>
+    ''' The person code of a terminal's employee number, in formatpersonCode.
+    ''' </summary>
+    Public Function PersonCodeOf(ByVal employeeNo As String) As String
+        Return If(IsNumeric(employeeNo), Format(Val(employeeNo), formatpersonCode), employeeNo)
+    End Function
+
+    ''' <summary>
     ''' Records one access event: the person code is the employee number in formatpersonCode,
     ''' seconds are dropped unless UseSecound is on, and an event already recorded is not recorded
     ''' again. True when a new record was written.
     ''' </summary>
     Public Function SaveTimeRecord(ByVal employeeNo As String, ByVal timeRecord As DateTime, ByVal MachID As String, ByVal temperature As String) As Boolean
         If employeeNo & "" = "" Then Return False
-        Dim PersonCode = If(IsNumeric(employeeNo), Format(Val(employeeNo), formatpersonCode), employeeNo)
+        Dim PersonCode = PersonCodeOf(employeeNo)
         If UseSecound <> "True" Then timeRecord = timeRecord.AddSeconds(-timeRecord.Second)
         Dim c As New connExecute(0)
         Try

@@ -9,6 +9,8 @@ CREATE TABLE ZFP_ExportFormat (ExportID int NOT NULL PRIMARY KEY, FormatText nva
 CREATE TABLE ZFP_CommanManchine (Cmd_ID int IDENTITY(1,1) NOT NULL PRIMARY KEY, MachID int NULL, CmdName nvarchar(50) NULL, CmdContent nvarchar(500) NULL);
 CREATE TABLE ZFM_TimeZone (TimeZoneID int NOT NULL PRIMARY KEY);
 CREATE TABLE ZFM_Cmb1 (Cmb1ID int NOT NULL PRIMARY KEY, Cmb1Name nvarchar(100) NULL);
+CREATE TABLE ZFM_Cmb2 (Cmb2ID int NOT NULL PRIMARY KEY, Cmb2Name nvarchar(100) NULL);
+CREATE TABLE ZFM_Position (PositionID int NOT NULL PRIMARY KEY, PositionName nvarchar(100) NULL);
 CREATE TABLE ZFP_Person (PersonID int NOT NULL PRIMARY KEY, PersonCode nvarchar(50) NULL, PersonCardID nvarchar(50) NULL, FnameT nvarchar(100) NULL, LnameT nvarchar(100) NULL, Cmb1ID int NULL, Cmb2ID int NULL, PositionID int NULL, privilege_ int NULL);
 CREATE TABLE ZFP_TimeRecord (PersonCode nvarchar(50) NOT NULL, TimeRecord datetime NOT NULL, MachID int NULL, Temperature nvarchar(10) NULL);
 CREATE TABLE ZFP_FingerPrint (PersonCode nvarchar(50) NOT NULL, FingerID int NOT NULL, FingerData nvarchar(4000) NULL);
