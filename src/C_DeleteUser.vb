@@ -11,7 +11,7 @@ Public Class C_DeleteUser
     End Sub
 
     Private Function Codes() As String()
-        Return (From r In dtZFP_Person.Rows.Cast(Of DataRow)() Select r("PersonCode") & "").ToArray()
+        Return (From r In dtZFP_Person.Rows.Cast(Of DataRow)() Select CStr(r("PersonCode"))).ToArray()
     End Function
 
     Public Sub Delete_ByFaceUser()

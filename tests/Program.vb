@@ -70,9 +70,10 @@ Public Class Program
     ''' </summary>
     Public Shared Function Terminal(ByVal DeviceID As String, ByVal serial As String, Optional ByVal httpPort As Integer = 0) As Stubs.TerminalDevice
         Dim f = Form
+        Until(Function() Not C_MachineEHome.Mem2.ContainsKey(DeviceID) OrElse C_MachineEHome.Mem2(DeviceID).m_iUserID < 0, "the last " & DeviceID & " off line")
         Dim t As New Stubs.TerminalDevice(DeviceID, serial)
         t.Connect("127.0.0.1", xPortEhome)
-        Until(Function() C_MachineEHome.Mem2.ContainsKey(DeviceID), "registration of " & DeviceID)
+        Until(Function() C_MachineEHome.Mem2.ContainsKey(DeviceID) AndAlso C_MachineEHome.Mem2(DeviceID).m_iUserID >= 0, "registration of " & DeviceID)
         If httpPort > 0 Then t.ListenHttp(httpPort)
         Return t
     End Function
