@@ -53,14 +53,13 @@ Public Class Client_Tcp
         c.sqlParameter_Value("@p1", "NV", json.Value(Of String)("ipAddress") & "")
         c.ExecuteNonQuery()
         Dim ev = json("AccessControllerEvent")
-        Dim employeeNo = If(ev Is Nothing, "", ev.Value(Of String)("employeeNoString") & "")
-        If employeeNo = "" Then
+        Dim PersonCode = If(ev Is Nothing, "", PersonCodeOf(ev.Value(Of String)("employeeNoString"), ev.Value(Of String)("cardNo")))
+        If PersonCode = "" Then
             Main.WriteText_To_Listbox("Web Server : " & json.Value(Of String)("eventType") & " " & json.Value(Of String)("ipAddress"))
             c.Close()
             Answer()
             Exit Sub
         End If
-        Dim PersonCode = PersonCodeOf(employeeNo)
         Dim MachID = c.ExecuteScalar("select MachID from ZFM_Machine where IPAddress2=?", {New Odbc.OdbcParameter("@p1", json.Value(Of String)("ipAddress") & "")}) & ""
         Dim known = CInt(c.ExecuteScalar("select count(*) from ZFP_Person where PersonCode=?", {New Odbc.OdbcParameter("@p1", PersonCode)})) > 0
         c.Close()
@@ -72,7 +71,7 @@ Public Class Client_Tcp
         Dim timeRecord = EventTime(json.Value(Of String)("dateTime"))
         Dim temperature = If(useTemp, ev.Value(Of String)("currTemperature") & "", "")
         Dim picture = SavePictures(pictures, PersonCode & "_" & timeRecord.ToString("yyyyMMddHHmmss"), temperature)
-        Dim added = SaveTimeRecord(employeeNo, timeRecord, MachID, temperature), notify = added And Ck_LineNotifyPlus
+        Dim added = SaveTimeRecord(PersonCode, timeRecord, MachID, temperature), notify = added And Ck_LineNotifyPlus
         Answer()
         If added Then
             Main.WriteText_To_Listbox("Web Server : " & PersonCode & " " & timeRecord.ToString("dd-MM-yyyy HH:mm:ss") & " " & temperature)

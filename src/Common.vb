@@ -65,20 +65,21 @@ Public Module Common
     End Sub
 
     ''' <summary>
-    ''' The person code of a terminal's employee number, in formatpersonCode.
+    ''' The person code of an event: the employee number in formatpersonCode, or with the Bosch
+    ''' database on, the person of the card number when the Bosch list knows it.
     ''' </summary>
-    Public Function PersonCodeOf(ByVal employeeNo As String) As String
-        Return If(IsNumeric(employeeNo), Format(Val(employeeNo), formatpersonCode), employeeNo)
+    Public Function PersonCodeOf(ByVal employeeNo As String, ByVal cardNo As String) As String
+        If ckDB_Bosch AndAlso C_APIEventLog.MemLine.ContainsKey(cardNo & "") Then Return C_APIEventLog.MemLine(cardNo)
+        Return If(IsNumeric(employeeNo), Format(Val(employeeNo), formatpersonCode), employeeNo & "")
     End Function
 
     ''' <summary>
-    ''' Records one access event: the person code is the employee number in formatpersonCode,
-    ''' seconds are dropped unless UseSecound is on, and an event already recorded is not recorded
-    ''' again. True when a new record was written.
+    ''' Records one access event of PersonCode (see PersonCodeOf): seconds are dropped unless
+    ''' UseSecound is on, and an event already recorded is not recorded again. True when a new
+    ''' record was written.
     ''' </summary>
-    Public Function SaveTimeRecord(ByVal employeeNo As String, ByVal timeRecord As DateTime, ByVal MachID As String, ByVal temperature As String) As Boolean
-        If employeeNo & "" = "" Then Return False
-        Dim PersonCode = PersonCodeOf(employeeNo)
+    Public Function SaveTimeRecord(ByVal PersonCode As String, ByVal timeRecord As DateTime, ByVal MachID As String, ByVal temperature As String) As Boolean
+        If PersonCode = "" Then Return False
         If UseSecound <> "True" Then timeRecord = timeRecord.AddSeconds(-timeRecord.Second)
         Dim c As New connExecute(0)
         Try
@@ -125,7 +126,7 @@ Public Module Common
             If answer = "" Then Return -1
             Dim acs = ParseJson(answer)("AcsEvent")
             For Each ev In If(acs("InfoList"), New JArray())
-                SaveTimeRecord(ev.Value(Of String)("employeeNoString"), EventTime(ev.Value(Of String)("time")), MachID, ev.Value(Of String)("currTemperature"))
+                SaveTimeRecord(PersonCodeOf(ev.Value(Of String)("employeeNoString"), ev.Value(Of String)("cardNo")), EventTime(ev.Value(Of String)("time")), MachID, ev.Value(Of String)("currTemperature"))
                 pos += 1
             Next
             If acs.Value(Of String)("responseStatusStrg") <> "MORE" Then Return pos

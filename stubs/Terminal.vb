@@ -149,15 +149,15 @@ Public Class TerminalDevice
     End Function
 
     ''' <summary>
-    ''' Posts an access event (or, with no employee number, a heartbeat) to the web server at
+    ''' Posts an access event (or, with no employee or card number, a heartbeat) to the web server at
     ''' host:port as one multipart request, with a picture, and a thermal picture when it carries a
     ''' temperature; returns the server's answer.
     ''' </summary>
-    Public Function PostEvent(ByVal host As String, ByVal port As Integer, ByVal employeeNo As String, Optional ByVal temperature As String = "", Optional ByVal time As DateTime = Nothing) As String
+    Public Function PostEvent(ByVal host As String, ByVal port As Integer, ByVal employeeNo As String, Optional ByVal temperature As String = "", Optional ByVal time As DateTime = Nothing, Optional ByVal cardNo As String = "") As String
         If time = Nothing Then time = Now
-        Dim ev As New JObject(New JProperty("ipAddress", "127.0.0.1"), New JProperty("dateTime", time.ToString("yyyy-MM-ddTHH:mm:ss") & "+07:00"), New JProperty("eventType", If(employeeNo = "", "heartBeat", "AccessControllerEvent")))
-        If employeeNo <> "" Then
-            ev("AccessControllerEvent") = New JObject(New JProperty("deviceName", DeviceID), New JProperty("majorEventType", 5), New JProperty("subEventType", 75), New JProperty("employeeNoString", employeeNo))
+        Dim ev As New JObject(New JProperty("ipAddress", "127.0.0.1"), New JProperty("dateTime", time.ToString("yyyy-MM-ddTHH:mm:ss") & "+07:00"), New JProperty("eventType", If(employeeNo & cardNo = "", "heartBeat", "AccessControllerEvent")))
+        If employeeNo & cardNo <> "" Then
+            ev("AccessControllerEvent") = New JObject(New JProperty("deviceName", DeviceID), New JProperty("majorEventType", 5), New JProperty("subEventType", 75), New JProperty("employeeNoString", employeeNo), New JProperty("cardNo", cardNo))
             If temperature <> "" Then ev("AccessControllerEvent")("currTemperature") = CDbl(Val(temperature))
         End If
         Dim boundary = "MIME_boundary"
@@ -169,7 +169,7 @@ Public Class TerminalDevice
                       ms.Write(Encoding.ASCII.GetBytes(vbCrLf), 0, 2)
                   End Sub
         add("Content-Disposition: form-data; name=""AccessControllerEvent""" & vbCrLf & "Content-Type: application/json", Encoding.UTF8.GetBytes(ev.ToString()))
-        If employeeNo <> "" Then
+        If employeeNo & cardNo <> "" Then
             Dim pic As New MemoryStream()
             Using b As New Bitmap(8, 8)
                 b.Save(pic, Imaging.ImageFormat.Jpeg)
