@@ -27,6 +27,28 @@ Public Class MainserverTests
         Program.Until(Function() form.txtstatus.Text = "On line")
         Assert.Equal("Stop Web Server", form.BtnStart.Text)
         Call New Net.Sockets.TcpClient("127.0.0.1", CInt(xPort)).Close()
+
+        Program.UI(Sub() form.txtIP.Text = "")
+        Program.ClickAndCloseMessage(form.BtnStart)
+        Program.UI(Sub() form.txtIP.Text = xIp)
+        Assert.Equal("On line", form.txtstatus.Text)
+    End Sub
+
+    <Fact>
+    Public Sub ListMenuAndTrayMenu()
+        Dim form = Program.Form
+        Program.UI(Sub() form.ShowListToolStripMenuItem.PerformClick())
+        form.WriteText_To_Listbox("while disabled")
+        Program.UI(Sub() form.ShowListToolStripMenuItem.PerformClick())
+        form.WriteText_To_Listbox("while enabled")
+        Assert.DoesNotContain("while disabled", Program.ListText())
+        Assert.Contains("while enabled", Program.ListText())
+
+        Assert.Same(form.ContextMenuStrip2, form.NotifyIcon1.ContextMenuStrip)
+        Program.UI(Sub() form.HideToolStripMenuItem.PerformClick())
+        Assert.False(form.Visible)
+        Program.UI(Sub() form.ToolStripMenuItem3.PerformClick())
+        Assert.True(form.Visible)
     End Sub
 
     <Fact>

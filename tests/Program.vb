@@ -103,7 +103,8 @@ Public Class Program
     ''' Clicks a button whose handler shows a message box, and closes that box.
     ''' </summary>
     Public Shared Sub ClickAndCloseMessage(ByVal button As Button)
-        UI(Sub() Form.TabControl1.SelectedTab = CType(button.Parent.Parent, TabPage))
+        Dim page = TryCast(button.Parent.Parent, TabPage)
+        If page IsNot Nothing Then UI(Sub() Form.TabControl1.SelectedTab = page)
         Form.BeginInvoke(New Action(Sub() button.PerformClick()))
         Dim box As Form = Nothing
         Until(Function()
