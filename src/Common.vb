@@ -122,7 +122,7 @@ Public Module Common
     Public Function RecordEvents(ByVal lUserID As Integer, ByVal MachID As String, ByVal T1 As DateTime, ByVal T2 As DateTime) As Integer
         Dim pos = 0
         Do
-            Dim answer = C_ServiceHK.PTXML(lUserID, "/ISAPI/AccessControl/AcsEvent?format=json", "{""AcsEventCond"":{""searchID"":""1"",""searchResultPosition"":" & pos & ",""maxResults"":30,""major"":5,""minor"":0,""startTime"":""" & T1.ToString("yyyy-MM-ddTHH:mm:ss", CultureInfo.InvariantCulture) & """,""endTime"":""" & T2.ToString("yyyy-MM-ddTHH:mm:ss", CultureInfo.InvariantCulture) & """}}")
+            Dim answer = C_ServiceHK.PTXML(lUserID, "/ISAPI/AccessControl/AcsEvent?format=json", "{""AcsEventCond"":{""searchID"":""1"",""searchResultPosition"":" & pos & ",""maxResults"":30,""major"":5,""minor"":0,""startTime"":""" & T1.ToString("yyyy-MM-ddTHH:mm:sszzz", CultureInfo.InvariantCulture) & """,""endTime"":""" & T2.ToString("yyyy-MM-ddTHH:mm:sszzz", CultureInfo.InvariantCulture) & """}}")
             If answer = "" Then Return -1
             Dim acs = ParseJson(answer)("AcsEvent")
             For Each ev In If(acs("InfoList"), New JArray())

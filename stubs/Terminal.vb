@@ -30,13 +30,22 @@ Public Class TerminalDevice
         Dim reader As New StreamReader(ehome.GetStream(), Encoding.UTF8)
         Dim writer As New StreamWriter(ehome.GetStream(), New UTF8Encoding(False)) With {.AutoFlush = True}
         writer.WriteLine(New JObject(New JProperty("deviceID", DeviceID), New JProperty("serial", Serial), New JProperty("key", key)).ToString(Newtonsoft.Json.Formatting.None))
+        Background(Function()
+                       Dim line = reader.ReadLine()
+                       If line Is Nothing Then Return False
+                       Dim req = JObject.Parse(line)
+                       writer.WriteLine(New JObject(New JProperty("body", Answer(req.Value(Of String)("url"), req.Value(Of String)("body")))).ToString(Newtonsoft.Json.Formatting.None))
+                       Return True
+                   End Function)
+    End Sub
+
+    ''' <summary>
+    ''' Runs one step after another on a background thread while they return True and throw nothing.
+    ''' </summary>
+    Shared Sub Background(ByVal [step] As Func(Of Boolean))
         Dim t As New Thread(Sub()
                                 Try
-                                    Do
-                                        Dim line = reader.ReadLine()
-                                        If line Is Nothing Then Exit Do
-                                        Dim req = JObject.Parse(line)
-                                        writer.WriteLine(New JObject(New JProperty("body", Answer(req.Value(Of String)("url"), req.Value(Of String)("body")))).ToString(Newtonsoft.Json.Formatting.None))
+                                    Do While [step]()
                                     Loop
                                 Catch ex As Exception
                                 End Try
@@ -56,19 +65,13 @@ Public Class TerminalDevice
         http = New HttpListener()
         http.Prefixes.Add("http://127.0.0.1:" & port & "/")
         http.Start()
-        Dim t As New Thread(Sub()
-                                Try
-                                    Do
-                                        Dim ctx = http.GetContext()
-                                        Dim out = Encoding.UTF8.GetBytes(Answer(ctx.Request.RawUrl, New StreamReader(ctx.Request.InputStream).ReadToEnd()))
-                                        ctx.Response.OutputStream.Write(out, 0, out.Length)
-                                        ctx.Response.Close()
-                                    Loop
-                                Catch ex As Exception
-                                End Try
-                            End Sub)
-        t.IsBackground = True
-        t.Start()
+        Background(Function()
+                       Dim ctx = http.GetContext()
+                       Dim out = Encoding.UTF8.GetBytes(Answer(ctx.Request.RawUrl, New StreamReader(ctx.Request.InputStream).ReadToEnd()))
+                       ctx.Response.OutputStream.Write(out, 0, out.Length)
+                       ctx.Response.Close()
+                       Return True
+                   End Function)
     End Sub
 
     Public Sub StopHttp()
