@@ -82,17 +82,17 @@ Public Module Common
         If PersonCode = "" Then Return False
         If UseSecound <> "True" Then timeRecord = timeRecord.AddSeconds(-timeRecord.Second)
         Dim c As New connExecute(0)
+        Dim command = Sub(sql As String)
+                          c.sqlStr = sql
+                          c.cmdConnection()
+                          c.sqlParameter_Value("@p1", "NV", PersonCode)
+                          c.sqlParameter_Value("@p2", "NV", timeRecord.ToString("yyyy-MM-dd HH:mm:ss", CultureInfo.InvariantCulture))
+                          c.sqlParameter_Value("@p3", "NM", Val(MachID))
+                      End Sub
         Try
-            c.sqlStr = "select count(*) from ZFP_TimeRecord where PersonCode=? and TimeRecord=? and MachID=?"
-            For i = 1 To 2
-                c.cmdConnection()
-                c.sqlParameter_Value("@p1", "NV", PersonCode)
-                c.sqlParameter_Value("@p2", "NV", timeRecord.ToString("yyyy-MM-dd HH:mm:ss", CultureInfo.InvariantCulture))
-                c.sqlParameter_Value("@p3", "NM", Val(MachID))
-                If i = 2 Then Exit For
-                If CInt(c.ExecuteScalar("", Nothing)) > 0 Then Return False
-                c.sqlStr = "insert into ZFP_TimeRecord(PersonCode,TimeRecord,MachID,Temperature) values(?,?,?,?)"
-            Next
+            command("select count(*) from ZFP_TimeRecord where PersonCode=? and TimeRecord=? and MachID=?")
+            If CInt(c.ExecuteScalar("", Nothing)) > 0 Then Return False
+            command("insert into ZFP_TimeRecord(PersonCode,TimeRecord,MachID,Temperature) values(?,?,?,?)")
             c.sqlParameter_Value("@p4", "NV", temperature & "")
             Return c.ExecuteNonQuery() > 0
         Finally
