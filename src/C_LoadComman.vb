@@ -44,8 +44,13 @@ Public Class C_LoadComman
         Dim m As C_MachineEHome = Nothing
         If Not C_MachineEHome.Mem2.TryGetValue(ehomename, m) OrElse m.m_iUserID < 0 Then Return "Off line"
         If CmdName <> "relog" Then Return "Unknown command"
-        Dim window = CmdContent.Substring(CmdContent.IndexOf("=") + 1).Split(","c)
-        Dim T1 = DateTime.Parse(window(0), CultureInfo.InvariantCulture), T2 = DateTime.Parse(window(1), CultureInfo.InvariantCulture)
+        Dim T1, T2 As DateTime
+        Try
+            Dim window = CmdContent.Substring(CmdContent.IndexOf("=") + 1).Split(","c)
+            T1 = DateTime.Parse(window(0), CultureInfo.InvariantCulture) : T2 = DateTime.Parse(window(1), CultureInfo.InvariantCulture)
+        Catch ex As Exception
+            Return ex.Message
+        End Try
         If T2 = T2.Date Then T2 = T2.AddDays(1).AddSeconds(-1)
         Dim n = RecordEvents(m.m_iUserID, MachID, T1, T2)
         If n < 0 Then Return "No answer"

@@ -21,7 +21,7 @@ Public Class CommandTests
             t.AddEvent(i.ToString(), day.AddSeconds(i))
         Next
         t.AddEvent("12", day.AddSeconds(50))
-        t.AddEvent("5", day.AddHours(5))
+        t.AddEvent("5", day.AddHours(5).AddSeconds(7))
         Queue(m, "relog=2026-03-02 00:00:00,2026-03-02 11:59:59")
         Program.Form.LoadComman(m)
         Assert.Equal(33, Count("select count(*) from ZFP_TimeRecord where MachID=?", CInt(m.MachID)))
@@ -32,7 +32,7 @@ Public Class CommandTests
         Queue(m, "relog=2026-03-02 12:00:00,2026-03-02 23:59:59")
         Program.Form.LoadComman(m)
         UseSecound = "False"
-        Assert.Equal(1, Count("select count(*) from ZFP_TimeRecord where MachID=? and PersonCode='000005' and TimeRecord='2026-03-02 13:00:00'", CInt(m.MachID)))
+        Assert.Equal(1, Count("select count(*) from ZFP_TimeRecord where MachID=? and PersonCode='000005' and TimeRecord='2026-03-02 13:00:07'", CInt(m.MachID)))
         t.Disconnect()
     End Sub
 
@@ -41,23 +41,26 @@ Public Class CommandTests
         Dim t = Program.Terminal("EH-GONE", "SNGONE001")
         Dim m = C_MachineEHome.Mem2("EH-GONE")
         Program.Sql("delete from ZFP_TmpRelog")
+        Queue(m, "relog=2026-03-03 12:00:00")
         Queue(m, "relog=2026-03-03 00:00:00,2026-03-03 11:59:59")
-        Program.Form.LoadComman(m)
-        Assert.Equal(0, Count("select count(*) from ZFP_CommanManchine where MachID=?", CInt(m.MachID)))
-        Assert.Equal(0, Count("select count(*) from ZFP_TimeRecord where MachID=?", CInt(m.MachID)))
-
-        t.Disconnect()
-        Program.Until(Function() Not C_MachineEHome.Mem2.ContainsKey("EH-GONE"), "off line")
-        Queue(m, "relog=2026-03-03 00:00:00,2026-03-03 11:59:59")
+        t.AddEvent("7", New DateTime(2026, 3, 3, 9, 0, 0))
         Dim check As New C_LoadComman(Program.Form) With {.MachID = m.MachID, .ehomename = "EH-GONE"}
         For i = 1 To 3
             check.ChkcommandError()
             Assert.DoesNotContain("EH-GONE--> Command Error", Program.ListText())
             Program.Form.LoadComman(m)
         Next
+        Assert.Equal(1, Count("select count(*) from ZFP_TimeRecord where MachID=?", CInt(m.MachID)))
+        Assert.Equal(1, Count("select count(*) from ZFP_CommanManchine where MachID=?", CInt(m.MachID)))
         Assert.Equal(3, Count("select t.no_ from ZFP_TmpRelog t inner join ZFP_CommanManchine c on c.Cmd_ID=t.Cmd_ID where c.MachID=?", CInt(m.MachID)))
         check.ChkcommandError()
-        Assert.Contains("EH-GONE--> Command Error : relog=2026-03-03 00:00:00,2026-03-03 11:59:59 | Off line | 3", Program.ListText())
+        Assert.Contains("EH-GONE--> Command Error : relog=2026-03-03 12:00:00 | Index was outside the bounds of the array. | 3", Program.ListText())
+
+        t.Disconnect()
+        Program.Until(Function() Not C_MachineEHome.Mem2.ContainsKey("EH-GONE"), "off line")
+        Program.Form.LoadComman(m)
+        check.ChkcommandError()
+        Assert.Contains("EH-GONE--> Command Error : relog=2026-03-03 12:00:00 | Off line | 4", Program.ListText())
     End Sub
 
     <Fact>
