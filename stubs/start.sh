@@ -1,5 +1,5 @@
 #!/usr/bin/env bash
-# Starts the stand-ins (see README) unless they run already: MariaDB (sql_mode MSSQL) on
+# Starts the stand-ins (see README) unless they run already: MariaDB (sql_mode MSSQL, strict) on
 # 127.0.0.1:3307, the SQL Server relay on 127.0.0.1:1433 and the LINE / event receiver on
 # 127.0.0.1:8095. Makes the databases tiger (src/Schema.sql) and bsuser (the Bosch stand-in,
 # stubs/bosch.sql) when they are missing, or anew with "fresh", and writes the program's settings,
@@ -14,7 +14,7 @@ up() { for i in $(seq 60); do (echo > /dev/tcp/127.0.0.1/$1) 2>/dev/null && retu
 if ! (echo > /dev/tcp/127.0.0.1/3307) 2>/dev/null; then
   [ -d "$data/db" ] || mariadb-install-db --user=root --datadir="$data/db" > "$data/install.log"
   nohup mariadbd --user=root --datadir="$data/db" --port=3307 --bind-address=127.0.0.1 --socket="$data/sock" \
-    --skip-grant-tables --skip-ssl --sql-mode=MSSQL > "$data/db.log" 2>&1 &
+    --skip-grant-tables --skip-ssl --sql-mode=MSSQL,STRICT_ALL_TABLES > "$data/db.log" 2>&1 &
   up 3307
 fi
 (echo > /dev/tcp/127.0.0.1/1433) 2>/dev/null || { nohup $stubs sql > "$data/relay.log" 2>&1 & up 1433; }
