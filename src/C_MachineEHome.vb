@@ -32,6 +32,7 @@ Public Class C_MachineEHome
         MachID = 0
 ' After every insert or update the row is read again, so the fields below always come from the
 ' stored row. The SN is corrected before the IPAddress, and each correction takes its own pass.
+' A failed insert or update ends the load with MachID 0.
 Reload:
         ''Ham Tra ve du lieu theo DevcieID
         Dim da As Mydata
@@ -60,6 +61,9 @@ Reload:
                     dr.ExecuteNonQuery()
 
                 Catch ex As Exception
+                    dr.Close()
+                    MachID = 0
+                    Exit Sub
                 End Try
                 dr.Close()
                 GoTo Reload
@@ -72,6 +76,9 @@ Reload:
                     dr.ExecuteNonQuery()
 
                 Catch ex As Exception
+                    dr.Close()
+                    MachID = 0
+                    Exit Sub
                 End Try
                 dr.Close()
                 GoTo Reload
@@ -110,6 +117,8 @@ Reload:
                 dr.ExecuteNonQuery()
 
             Catch ex As Exception
+                dr.Close()
+                Exit Sub
             End Try
             dr.Close()
             GoTo Reload
@@ -134,6 +143,8 @@ Reload:
             Dim m As C_MachineEHome
             m = Mem2(DeviceID)
             If m.m_iUserID >= 0 Then
+                ' The terminal registered again: later requests and its off line go by the new ID.
+                m.m_iUserID = lUserID
                 Dim dr As connExecute
                 dr = New connExecute(0)
                 dr.Open()

@@ -21,11 +21,12 @@ Public Class Mainserver
         End If
     End Sub
     ''' <summary>
-    ''' Both steps share one Try, so an error in the first skips the rest.
+    ''' Both steps share one Try, so an error in the first skips the rest. A listener that was never
+    ''' created (no IP/port at start) is skipped.
     ''' </summary>
     Private Sub Mainserver_FormClosed(ByVal sender As Object, ByVal e As System.Windows.Forms.FormClosedEventArgs) Handles Me.FormClosed
         Try
-            tcp.Stop()
+            If tcp IsNot Nothing Then tcp.Stop()
             Ehome.EHome_Closing()
             Ehome = Nothing
         Catch ex As Exception
@@ -250,8 +251,9 @@ Public Class Mainserver
     Dim StartHour As DateTime
     Dim ckDateTime As Boolean = False
     ''' <summary>
-    ''' 65000 ms is 65 s, just over a minute, so two ticks never fall in the same HH:mm minute.
-    ''' chkRelog and timer_evnet both compare against HH:mm strings.
+    ''' The first tick comes after 65 s; each tick then sets the next one second into the next
+    ''' minute, so every HH:mm minute gets one tick. chkRelog and timer_evnet both compare against
+    ''' HH:mm strings.
     ''' </summary>
     Dim ts_Evenlog As New System.Timers.Timer(65000)
     ''' <summary>
@@ -469,20 +471,26 @@ Public Class Mainserver
     ''' </summary>
     Private Sub Tcp_Socket(ByVal obj As Object)
         Dim mySocket As Socket = CType(obj, Socket)
-        ' There is only one Receive, made after this 700 ms wait. Bytes the peer sends after that
-        ' single read are never seen here.
+        ' After this 700 ms wait the request is read until its headers and the Content-Length bytes
+        ' after them are in, or the peer stops sending.
         Thread.Sleep(700)
-        Dim bytesRead As Integer
+        Dim bytesRead As Integer = 0, n As Integer, headEnd As Integer, received As String
         ' The upper bound 2097151 gives a 2,097,152-byte (2 MiB) buffer, allocated fresh for each
         ' connection.
         Dim buffer(2097151) As Byte
         Dim data() As Byte = Nothing
         Dim i As Integer
         Try
-            ' On a socket error the connection is logged and dropped without calling Analysis.
-            bytesRead = mySocket.Receive(buffer)
+            ' On a socket error the connection is logged and closed without calling Analysis.
+            Do
+                n = mySocket.Receive(buffer, bytesRead, buffer.Length - bytesRead, SocketFlags.None)
+                bytesRead += n
+                received = Encoding.ASCII.GetString(buffer, 0, bytesRead)
+                headEnd = received.IndexOf(vbCrLf & vbCrLf)
+            Loop Until n = 0 OrElse (headEnd >= 0 AndAlso bytesRead >= headEnd + 4 + Val(RegularExpressions.Regex.Match(received.Substring(0, headEnd), "Content-Length:\s*(\d+)", RegularExpressions.RegexOptions.IgnoreCase).Groups(1).Value))
         Catch ex As SocketException
             WriteError_To_Listbox("MySocket : " & ex.Message & "|" & ex.StackTrace)
+            mySocket.Close()
             Exit Sub
         End Try
         ' data holds the received bytes followed by 5000 zero bytes from the fresh buffer. For
@@ -746,6 +754,8 @@ Public Class Mainserver
     ''' 00:00:00–11:59:59 and 12:00:00–23:59:59 for each of the two days.
     ''' </summary>
     Sub RelogAuto2(count_ As Integer)
+        ' Its own command and SQL text, apart from the shared ones that the sync uses.
+        Dim sqlStr As String, cExecute As connExecute
         Dim dataSet1 As New DataSet
         Dim myData As New Mydata(adoConn, "", "")
         Try
@@ -840,10 +850,10 @@ Public Class Mainserver
     ''' with Invoke, which waits for it to finish.
     ''' </summary>
     Private Sub timer_evnet(ByVal sender As Object, ByVal e As EventArgs)
-
+        ts_Evenlog.Interval = 61000 - Now.TimeOfDay.TotalMilliseconds Mod 60000
         Call chkRelog()
-        ' ckReboot is an "HH:mm" string. With 65 s ticks at most one tick per day matches it, so
-        ' each device gets at most one reboot call per day.
+        ' ckReboot is an "HH:mm" string. With one tick a minute exactly one tick per day matches it,
+        ' so each device gets one reboot call per day.
         If ckReboot = Now.ToString("HH:mm") Then
             For Each ck_manchineEhome In C_MachineEHome.Mem2.Values
                 Dim ck_manchineEhome_My As C_MachineEHome = ck_manchineEhome
@@ -1203,6 +1213,7 @@ Public Class Mainserver
             response = request.GetResponse()
             reader = New StreamReader(response.GetResponseStream())
             responseText = reader.ReadToEnd()
+            response.Close()
             result = responseText
             WriteError_To_Listbox("Reboot เครื่อง : " & MachName & " สำเร็จ " & Now.ToString("dd-MM-yyyy HH:mm:ss"))
         Catch ex As Exception
@@ -1230,6 +1241,7 @@ Public Class Mainserver
                 response = request.GetResponse()
                 reader = New StreamReader(response.GetResponseStream())
                 responseText = reader.ReadToEnd()
+                response.Close()
                 status = JsonConvert.DeserializeObject(Of ResponseStatus)(responseText.ToString())
                 If 1 = status.statusCode Then
                     WriteText_To_Listbox("เริ่มส่งรหัสพนักงาน : " & i & " สำเร็จ " & Now.ToString("dd-MM-yyyy HH:mm:ss"))
@@ -1350,6 +1362,8 @@ Public Class Mainserver
     ''' existing rows are not updated.
     ''' </summary>
     Public Sub SyncData2()
+        ' Its own command and SQL text, apart from the shared ones that the timers use.
+        Dim sqlStr As String, cExecute As connExecute
         Dim dataSet1 As New DataSet
         Dim myData As New Mydata(adoConn, sqlconBosch, "")
         Dim myData2 As Mydata
@@ -1371,8 +1385,8 @@ Public Class Mainserver
         myData2.GetDataset(dataSet1, sqlStr, "ZFP_Person", False)
         cExecute = New connExecute(0)
         For Each RowCurrent As DataRow In dataSet1.Tables("PERSONS").Rows
-            ' Matching uses the copy loaded above, and rows inserted in this loop are not added to
-            ' it.
+            ' Matching uses the copy loaded above; rows inserted in this loop are added to it, so a
+            ' person with several cards is inserted once.
             Dim rowFind() As DataRow = dataSet1.Tables("ZFP_Person").Select("PersonCode='" & RowCurrent("PERSID") & "" & "'")
             If rowFind.Count = 0 Then
                 Dim convertHex As New C_ConvetHEXto26_37
@@ -1399,6 +1413,7 @@ Public Class Mainserver
                     cExecute.sqlParameter_Value("@p5", "NV", RowCurrent("FIRSTNAME") & "")
                     cExecute.sqlParameter_Value("@p6", "NV", codeData)
                     cExecute.ExecuteNonQuery()
+                    dataSet1.Tables("ZFP_Person").Rows.Add(Val(newPersonID), RowCurrent("PERSID") & "")
                 Catch ex As Exception
                 End Try
             End If
@@ -1497,9 +1512,9 @@ Public Class Mainserver
             Case 12
                 strMonth = "Dec"
         End Select
-        Dim strHour As String = Now.Hour.ToString("00")
-        Dim strMinute As String = Now.Minute.ToString("00")
-        Dim strSecond As String = Now.Second.ToString("00")
+        Dim strHour As String = DateTime.UtcNow.Hour.ToString("00")
+        Dim strMinute As String = DateTime.UtcNow.Minute.ToString("00")
+        Dim strSecond As String = DateTime.UtcNow.Second.ToString("00")
         Return strDay & ", " & DateTime.UtcNow.Day & " " & strMonth & " " & DateTime.UtcNow.Year & " " & strHour & ":" & strMinute & ":" & strSecond & " GMT"
     End Function
 

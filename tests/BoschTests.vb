@@ -31,10 +31,16 @@ Public Class BoschTests
         Dim form = StartWithBosch()
         Assert.True(form.btnSync.Visible)
         Program.Sql("delete from ZFP_Person; insert into ZFP_Person(PersonID,PersonCode,FnameT) values(57,'B002','Suda')")
-        For i = 1 To 2
-            Program.UI(Sub() form.btnSync.PerformClick())
-            Assert.Equal(3, CInt(Program.Sql("select count(*) from ZFP_Person")))
-        Next
+        ' B001 has a second card: the person is still added once.
+        Program.Sql("insert into bsuser.CARDS values('B001','1004',0x0235A7E2)")
+        Try
+            For i = 1 To 2
+                Program.UI(Sub() form.btnSync.PerformClick())
+                Assert.Equal(3, CInt(Program.Sql("select count(*) from ZFP_Person")))
+            Next
+        Finally
+            Program.Sql("delete from bsuser.CARDS where CARDNO='1004'")
+        End Try
         Assert.Equal("B001", Program.Sql("select PersonCode from ZFP_Person where PersonID=58 and PersonCardID='1001' and LnameT='Dee' and CODEDATA='1758192'"))
         Assert.Equal("B003", Program.Sql("select PersonCode from ZFP_Person where PersonID=59"))
 

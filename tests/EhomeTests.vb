@@ -29,7 +29,16 @@ Public Class EhomeTests
         t = Program.Terminal("EH-NEW2", "SNNEW0001")
         Assert.Equal("EH-NEW2", Program.Sql("select IPAddress from ZFM_Machine where SN='SNNEW0001'"))
         Assert.Equal(1, Rows("SNNEW0001"))
+
+        ' It registers again before its first connection is seen to drop: the new one is kept.
+        Dim first = C_MachineEHome.Mem2("EH-NEW2").m_iUserID, again As New Stubs.TerminalDevice("EH-NEW2", "SNNEW0001")
+        again.Connect("127.0.0.1", xPortEhome)
+        Program.Until(Function() C_MachineEHome.Mem2("EH-NEW2").m_iUserID <> first, "new login ID")
         t.Disconnect()
+        Thread.Sleep(1000)
+        Assert.True(Program.Form.Ehome.CkConnec.Reboot(C_MachineEHome.Mem2("EH-NEW2"), Program.Form))
+        Assert.Contains(again.Log, Function(l) l.StartsWith("/ISAPI/System/reboot"))
+        again.Disconnect()
     End Sub
 
     <Fact>
@@ -50,6 +59,19 @@ Public Class EhomeTests
             adoConn = conn
         End Try
         Assert.Equal(0, Rows("SNFAIL001"))
+
+        ' A DeviceID longer than the IPAddress column: neither the new row nor the correction of a
+        ' known one can be written.
+        Dim longID = "EH-" & New String("L"c, 50)
+        Dim refusals = 0
+        For Each serial In {"SNLONG001", "SNSTALE01"}
+            refusals += 1
+            Call New Stubs.TerminalDevice(longID, serial).Connect("127.0.0.1", xPortEhome)
+            Program.Until(Function() Program.ListText().Split(CChar(vbLf)).Count(Function(l) l.StartsWith(longID & "--> Connect Fail")) = refusals, "refused " & serial)
+        Next
+        Assert.Equal(0, Rows("SNLONG001"))
+        Assert.Equal("EH-STALE", Program.Sql("select IPAddress from ZFM_Machine where SN='SNSTALE01'"))
+        Assert.False(C_MachineEHome.Mem2.ContainsKey(longID))
     End Sub
 
     <Fact>
@@ -60,6 +82,9 @@ Public Class EhomeTests
         ckReboot = ""
         Assert.Contains(t.Log, Function(l) l.StartsWith("/ISAPI/System/reboot"))
         Assert.Contains("EH-BOOT--> Reboot OK", Program.ListText())
+        ' The next tick comes one second into the next minute, so no HH:mm minute is skipped.
+        Dim interval = CType(GetType(Mainserver).GetField("ts_Evenlog", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).GetValue(Program.Form), Timers.Timer).Interval
+        Assert.True(interval <= 61000 AndAlso Now.AddMilliseconds(interval).Second < 2, "next tick in " & interval & " ms")
         t.Disconnect()
     End Sub
 

@@ -19,10 +19,16 @@ Public Class WebServerTests
         Return CInt(Program.Sql("select count(*) from ZFP_TimeRecord where PersonCode=?", PersonCode))
     End Function
 
-    Shared Function PostRaw(ByVal request As String) As String
+    ''' <summary>
+    ''' Sends the request, and the part given as later a second after it.
+    ''' </summary>
+    Shared Function PostRaw(ByVal request As String, Optional ByVal later As String = "") As String
         Using c As New TcpClient("127.0.0.1", CInt(xPort))
-            Dim bytes = Text.Encoding.UTF8.GetBytes(request)
-            c.GetStream().Write(bytes, 0, bytes.Length)
+            For Each part In {request, later}
+                Dim bytes = Text.Encoding.UTF8.GetBytes(part)
+                c.GetStream().Write(bytes, 0, bytes.Length)
+                If later <> "" Then Thread.Sleep(1000)
+            Next
             Return New StreamReader(c.GetStream()).ReadToEnd()
         End Using
     End Function
@@ -70,6 +76,9 @@ Public Class WebServerTests
         Dim json = "{""ipAddress"":""127.0.0.1"",""dateTime"":""2026-04-03T07:45:00+07:00"",""eventType"":""AccessControllerEvent"",""AccessControllerEvent"":{""employeeNoString"":""21""}}"
         Assert.Contains("""statusCode"":1", PostRaw("POST /event HTTP/1.1" & vbCrLf & "Content-Type: application/json" & vbCrLf & "Content-Length: " & json.Length & vbCrLf & vbCrLf & json))
         Assert.Equal(1, Records("000021"))
+        json = json.Replace("07:45", "07:46")
+        PostRaw("POST /event HTTP/1.1" & vbCrLf & "Content-Length: " & json.Length & vbCrLf & vbCrLf, json)
+        Assert.Equal(2, Records("000021"))
         Dim before = CInt(Program.Sql("select count(*) from ZFP_TimeRecord"))
         Assert.StartsWith("HTTP/1.1 200 OK", New Stubs.TerminalDevice("WEB", "SNWEB0001").PostEvent("127.0.0.1", CInt(xPort), ""))
         Assert.StartsWith("HTTP/1.1 200 OK", PostRaw("GET / HTTP/1.1" & vbCrLf & vbCrLf))
