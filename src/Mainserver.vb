@@ -749,11 +749,11 @@ Public Class Mainserver
         End If
     End Sub
     ''' <summary>
-    ''' Queues relog commands for every machine, one per count_-hour window, for yesterday and
-    ''' today. count_ is meant to divide 24. With 12, each machine gets four commands:
+    ''' Queues relog commands for every machine, one per windowHours-hour window, for yesterday and
+    ''' today. windowHours is meant to divide 24. With 12, each machine gets four commands:
     ''' 00:00:00–11:59:59 and 12:00:00–23:59:59 for each of the two days.
     ''' </summary>
-    Sub RelogAuto2(count_ As Integer)
+    Sub RelogAuto2(windowHours As Integer)
         ' Its own command and SQL text, apart from the shared ones that the sync uses.
         Dim sqlStr As String, cExecute As connExecute
         Dim dataSet1 As New DataSet
@@ -768,30 +768,28 @@ Public Class Mainserver
         If dataSet1.Tables("ZFM_Machine").Rows.Count > 0 Then
 
             cExecute = New connExecute(0)
-            Dim T1a As DateTime = Now.Date.AddDays(-1)
-            Dim T2a As DateTime = New DateTime(Now.Year, Now.Month, Now.Day)
+            Dim yesterday As DateTime = Now.Date.AddDays(-1)
+            Dim today As DateTime = New DateTime(Now.Year, Now.Month, Now.Day)
 
-            Dim T1 As Date = T2a
-            Dim T23 As Date = T1a
-            ' Assigning to Integer rounds 24/count_. A count_ of 5 gives 4.8, rounded to 5
-            ' windows, the last running from 20:00:00 to hour 24. A count_ of 0 makes the
-            ' conversion throw.
-            Dim Loopx As Integer = 24 / Val(count_)
+            Dim relogDay As Date = yesterday
+            ' Assigning to Integer rounds 24/windowHours: 5 hours give 4.8, rounded to 5 windows, the
+            ' last running from 20:00:00 to hour 24. 0 hours make the conversion throw.
+            Dim windows As Integer = 24 / windowHours
             Dim RowCurrent As DataRow
             For Each RowCurrent In dataSet1.Tables("ZFM_Machine").Rows
-                Dim x_h = 0
-                Dim x_h2 As Integer = Val(count_) - 1
+                Dim fromHour = 0
+                Dim toHour As Integer = windowHours - 1
                 Do
-                    For i As Integer = 1 To Loopx
+                    For i As Integer = 1 To windows
                         ' Hours are two digits (0 becomes "00"), so the content reads "relog=<day>
                         ' 00:00:00,<day> 11:59:59".
-                        Dim T1x = T23.ToString("yyyy-MM-dd", CIEn) & " " & x_h.ToString.PadLeft(2, "0") & ":00:00"
-                        Dim T2x = T23.ToString("yyyy-MM-dd", CIEn) & " " & x_h2.ToString.PadLeft(2, "0") & ":59:59"
+                        Dim fromTime = relogDay.ToString("yyyy-MM-dd", CIEn) & " " & fromHour.ToString.PadLeft(2, "0") & ":00:00"
+                        Dim toTime = relogDay.ToString("yyyy-MM-dd", CIEn) & " " & toHour.ToString.PadLeft(2, "0") & ":59:59"
                         sqlStr = " INSERT INTO ZFP_CommanManchine(MachID,CmdContent,CmdName) VALUES(?,?,?)"
                         cExecute.sqlStr = sqlStr
                         cExecute.cmdConnection()
                         cExecute.sqlParameter_Value("@p1", "NM", Val(RowCurrent("MachID") & ""))
-                        cExecute.sqlParameter_Value("@p2", "NV", "relog=" & T1x & "," & T2x)
+                        cExecute.sqlParameter_Value("@p2", "NV", "relog=" & fromTime & "," & toTime)
                         cExecute.sqlParameter_Value("@p3", "NV", "relog")
                         ' A failed insert is skipped, and the remaining windows and machines are
                         ' still queued.
@@ -799,15 +797,15 @@ Public Class Mainserver
                             cExecute.ExecuteNonQuery()
                         Catch ex As Exception
                         End Try
-                        x_h += Val(count_)
-                        x_h2 += Val(count_)
+                        fromHour += windowHours
+                        toHour += windowHours
                     Next
-                    T23 = T23.AddDays(1)
-                    x_h = 0
-                    x_h2 = Val(count_) - 1
-                Loop Until T23 > T1
+                    relogDay = relogDay.AddDays(1)
+                    fromHour = 0
+                    toHour = windowHours - 1
+                Loop Until relogDay > today
                 ' Reset so the next machine also starts from yesterday.
-                T23 = T1a
+                relogDay = yesterday
             Next
             cExecute.Close()
 
