@@ -195,19 +195,19 @@ Reload:
     ''' otherwise "" is returned.
     ''' </summary>
     Public Function UpdateTimetoDatabase(m_iUserID As Integer) As String
-        Dim laut = From m In Mem2.Values Where m.m_iUserID = m_iUserID Select m
+        Dim matches = From m In Mem2.Values Where m.m_iUserID = m_iUserID Select m
         Dim DeviceID = ""
-        If laut.Count = 1 Then
-            DeviceID = laut(0).DeviceID_
-            Mem2.Remove(laut(0).DeviceID_)
+        If matches.Count = 1 Then
+            DeviceID = matches(0).DeviceID_
+            Mem2.Remove(matches(0).DeviceID_)
         End If
         Return DeviceID
     End Function
     Public Sub loadMachine(ByVal m_iUserID As String)
         ' Matches on DeviceID_. The IPAddress column holds the DeviceID, as set in
         ' getDataDeviceID.
-        Dim laut = From m In Mem2.Values Where m.DeviceID_ = m_iUserID Select m
-        If laut.Count = 1 Then
+        Dim matches = From m In Mem2.Values Where m.DeviceID_ = m_iUserID Select m
+        If matches.Count = 1 Then
             Dim da As Mydata
             Dim ds As New DataSet
 
@@ -221,20 +221,20 @@ Reload:
             Call da.GetDataset(ds, sqlStr, "ZFM_Machine", False)
             If ds.Tables("ZFM_Machine").Rows.Count > 0 Then
                 Try
-                    laut(0).chkCard = ds.Tables("ZFM_Machine").Rows(0)("chkCard")
+                    matches(0).chkCard = ds.Tables("ZFM_Machine").Rows(0)("chkCard")
                 Catch ex As Exception
 
                 End Try
                 Try
-                    laut(0).chkFinger = ds.Tables("ZFM_Machine").Rows(0)("chkFinger")
+                    matches(0).chkFinger = ds.Tables("ZFM_Machine").Rows(0)("chkFinger")
                 Catch ex As Exception
                 End Try
-                laut(0).IsValidate = GenSN_Code(ds.Tables("ZFM_Machine").Rows(0)("SN") & "", ds.Tables("ZFM_Machine").Rows(0)("SN_Code") & "")
-                If laut(0).IsValidate = False Then
-                    Main.WriteText_To_Listbox(laut(0).DeviceID_ & "--> " & "กรุณาลงทะเบียนเครื่องสแกน !!!")
+                matches(0).IsValidate = GenSN_Code(ds.Tables("ZFM_Machine").Rows(0)("SN") & "", ds.Tables("ZFM_Machine").Rows(0)("SN_Code") & "")
+                If matches(0).IsValidate = False Then
+                    Main.WriteText_To_Listbox(matches(0).DeviceID_ & "--> " & "กรุณาลงทะเบียนเครื่องสแกน !!!")
                     Exit Sub
                 End If
-                Main.WriteText_To_Listbox(laut(0).DeviceID_ & "--> " & "ลงทะเบียนเครื่องสแกน สำเร็จ")
+                Main.WriteText_To_Listbox(matches(0).DeviceID_ & "--> " & "ลงทะเบียนเครื่องสแกน สำเร็จ")
 
             End If
         End If

@@ -13,15 +13,6 @@ Public Class C_SendFace
         MyBase.New(xMain)
     End Sub
 
-    Public Property m_lServerID As Integer
-        Get
-            Return m_lUserID
-        End Get
-        Set(ByVal value As Integer)
-            m_lUserID = value
-        End Set
-    End Property
-
     ''' <summary>
     ''' Keeps the persons that have a picture; the others are listed and left out.
     ''' </summary>

@@ -891,7 +891,7 @@ Public Class Mainserver
     Sub thread_sendFaceALL(ByVal ck_manchine As C_Machine, ByVal dtuser As Data.DataTable)
         Me.Invoke(New MethodInvoker(Function()
                                         Dim cmd As New C_SendFace(Me)
-                                        cmd.m_lServerID = ck_manchine.m_iUserID
+                                        cmd.m_lUserID = ck_manchine.m_iUserID
                                         cmd.MachID = ck_manchine.MachID
                                         cmd.IP = ck_manchine.IP_
                                         cmd.FilePath_Face = FilePath_Face
@@ -1015,10 +1015,10 @@ Public Class Mainserver
         Try
             For Each ck_manchineEhome_ In C_MachineEHome.Mem2.Values
                 If ck_manchineEhome_.IsValidate Then
-                    Dim CommandFingeralart As New C_LoadComman(Me)
-                    CommandFingeralart.MachID = ck_manchineEhome_.MachID
-                    CommandFingeralart.ehomename = ck_manchineEhome_.DeviceID_
-                    CommandFingeralart.LoadcommandDT()
+                    Dim commands As New C_LoadComman(Me)
+                    commands.MachID = ck_manchineEhome_.MachID
+                    commands.ehomename = ck_manchineEhome_.DeviceID_
+                    commands.LoadcommandDT()
                 End If
             Next
         Catch
@@ -1027,11 +1027,11 @@ Public Class Mainserver
         Try
             For Each ck_manchineEhome_ In C_MachineEHome.Mem2.Values
                 If ck_manchineEhome_.IsValidate Then
-                    Dim CommandFingeralart As New C_LoadComman(Me)
-                    CommandFingeralart.MachID = ck_manchineEhome_.MachID
-                    CommandFingeralart.ehomename = ck_manchineEhome_.DeviceID_
+                    Dim commands As New C_LoadComman(Me)
+                    commands.MachID = ck_manchineEhome_.MachID
+                    commands.ehomename = ck_manchineEhome_.DeviceID_
                     Try
-                        CommandFingeralart.ChkcommandError()
+                        commands.ChkcommandError()
                     Catch ex As Exception
 
                     End Try
@@ -1048,10 +1048,10 @@ Public Class Mainserver
     ''' Same single-device load as the first pass of LoadCommand.
     ''' </summary>
     Public Sub LoadComman(Ehomemanchine As C_MachineEHome)
-        Dim CommandFingeralart As New C_LoadComman(Me)
-        CommandFingeralart.MachID = Ehomemanchine.MachID
-        CommandFingeralart.ehomename = Ehomemanchine.DeviceID_
-        CommandFingeralart.LoadcommandDT()
+        Dim commands As New C_LoadComman(Me)
+        commands.MachID = Ehomemanchine.MachID
+        commands.ehomename = Ehomemanchine.DeviceID_
+        commands.LoadcommandDT()
     End Sub
 
     ''' <summary>
@@ -1520,7 +1520,7 @@ Public Class Mainserver
     ''' Runs ListenSendUser on its own thread so the click returns at once; the sends themselves go
     ''' through Invoke.
     ''' </summary>
-    Private Sub Button5_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnSendUser.Click
+    Private Sub btnSendUser_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnSendUser.Click
         MyTread = New Thread(AddressOf ListenSendUser)
         MyTread.Start()
     End Sub
@@ -1532,7 +1532,7 @@ Public Class Mainserver
         For Each ck_manchineEhome As C_MachineEHome In C_MachineEHome.Mem2.Values
             ' Only the device with this DeviceID_ is used.
             If ck_manchineEhome.DeviceID_ = "341AMF" Then
-                LoopExeFile(ck_manchineEhome)
+                SendTestUsers(ck_manchineEhome)
             End If
         Next
     End Sub
@@ -1542,7 +1542,7 @@ Public Class Mainserver
     ''' pass-through call, each on the UI thread. pRequestUrl is 300 bytes, so the encoded URL must
     ''' stay within that size.
     ''' </summary>
-    Private Sub LoopExeFile(ByVal Ehomemanchine As C_MachineEHome)
+    Private Sub SendTestUsers(ByVal Ehomemanchine As C_MachineEHome)
         For i As Integer = 1 To 100
             Me.Invoke(New MethodInvoker(Function()
                                             strTemp = "/ISAPI/AccessControl/UserInfo/SetUp?format=json"
@@ -1620,7 +1620,7 @@ Public Class Mainserver
         Next
     End Sub
 
-    Private Sub Button5_Click_1(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Button5.Click
+    Private Sub Button5_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Button5.Click
         Dim strUrl As String = "/ISAPI/AccessControl/UserInfo/SetUp?format=json"
         Dim url = "http://192.168.16.190" & strUrl
         HttpPutData(url, "PUT", "admin", "YOUR_DEVICE_PASSWORD", "", "")
