@@ -428,13 +428,7 @@ Public Class Mainserver
         listening = False
         Try
             tcp = New TcpListener(IPAddress.Parse(txtIP.Text), Convert.ToInt32(txtPort.Text))
-            ' With backlog 0, the parameterless Start is used and its default backlog applies.
-            Dim backlog As Integer = 0
-            If backlog = 0 Then
-                tcp.Start()
-            Else
-                tcp.Start(backlog)
-            End If
+            tcp.Start()
             WriteError_To_Listbox(Format(Now, "dd-MMM-yyy HH:mm ") & "Start Web Server")
             WriteText("Stop Web Server", BtnStart)
             WriteText("On line", txtstatus)
@@ -1118,10 +1112,9 @@ Public Class Mainserver
     ''' </summary>
     Public Sub delFileTmpStorage(ByVal itime As Integer)
         Dim xPath As String = Application.StartupPath & "\tmpStorage"
+        Dim dirInfo As New DirectoryInfo(xPath)
         ' A missing tmpStorage folder throws here, outside any Try. The caller's Catch then also
         ' skips delFilePathServer.
-        Dim countFile As Integer = Directory.GetFiles(xPath).Length
-        Dim dirInfo As New DirectoryInfo(xPath)
         Dim files() As FileInfo = dirInfo.EnumerateFiles("*").Take(itime).ToArray()
         Dim dirError As DirectoryInfo
         For Each xFile As FileInfo In files
@@ -1150,7 +1143,6 @@ Public Class Mainserver
     ''' </summary>
     Public Sub delFilePathServer()
         Dim xPath As String = FilePath_Face & "\Temperature\VisibleLightPic"
-        Dim countFile As Integer = Directory.GetFiles(xPath).Length
         Dim fileList() As String = Directory.GetFiles(xPath)
         Dim files = fileList.Where(Function(filPath) String.IsNullOrEmpty(Path.GetExtension(filPath)))
         For Each xFile As String In files
@@ -1201,7 +1193,7 @@ Public Class Mainserver
         Try
             Dim response As WebResponse
             Dim reader As StreamReader
-            Dim responseText, result As String
+            Dim responseText As String
             ' The body is written even when json is empty, which sends a zero-length body.
             Using writer As New StreamWriter(request.GetRequestStream())
                 writer.Write(json)
@@ -1212,7 +1204,6 @@ Public Class Mainserver
             reader = New StreamReader(response.GetResponseStream())
             responseText = reader.ReadToEnd()
             response.Close()
-            result = responseText
             WriteError_To_Listbox("Reboot เครื่อง : " & MachName & " สำเร็จ " & Now.ToString("dd-MM-yyyy HH:mm:ss"))
         Catch ex As Exception
             WriteError_To_Listbox("Error HttpPostData : " & ex.Message)
@@ -1240,7 +1231,7 @@ Public Class Mainserver
                 reader = New StreamReader(response.GetResponseStream())
                 responseText = reader.ReadToEnd()
                 response.Close()
-                status = JsonConvert.DeserializeObject(Of ResponseStatus)(responseText.ToString())
+                status = JsonConvert.DeserializeObject(Of ResponseStatus)(responseText)
                 If 1 = status.statusCode Then
                     WriteText_To_Listbox("เริ่มส่งรหัสพนักงาน : " & i & " สำเร็จ " & Now.ToString("dd-MM-yyyy HH:mm:ss"))
                 Else
@@ -1600,7 +1591,7 @@ Public Class Mainserver
                                             statusCode = 1
                                             Try
                                                 If strOutput <> String.Empty Then
-                                                    Dim status As ResponseStatus = JsonConvert.DeserializeObject(Of ResponseStatus)(strOutput.ToString())
+                                                    Dim status As ResponseStatus = JsonConvert.DeserializeObject(Of ResponseStatus)(strOutput)
                                                     If 1 = status.statusCode Then
                                                         WriteText_To_Listbox(Ehomemanchine.DeviceID_ & "--> เริ่มส่งรหัสพนักงาน : " & i & " สำเร็จ " & Now.ToString("dd-MM-yyyy HH:mm:ss"))
                                                         statusCode = 0
